@@ -489,9 +489,9 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Parses text through a NumericUpDown, clamped to ±999999999999999999. The +1/-1 makes the
-    ''' control take over the typed Text. The result is returned as Object holding a Long, and
-    ''' callers storing it in an Integer raise OverflowException above 2147483647.
+    ''' Parses text as a number of the current culture into a NumericUpDown, clamped to
+    ''' ±999999999999999999; text that is not a number gives 0. The result is returned as Object
+    ''' holding a Long, and callers storing it in an Integer raise OverflowException above 2147483647.
     ''' </summary>
     Function ConvertTextToInteger(ByVal text As String)  'create function called converttextinteger
 
@@ -499,9 +499,8 @@ Public Class Form1
         Dim Input As New NumericUpDown  'create input numericupdown object
         Input.Maximum = +999999999999999999  'input.maximum is 999999999999999999
         Input.Minimum = -999999999999999999  'input.minimum is -999999999999999999
-        Input.Text = text  'input.text is text
-        Input.Value += 1  'input.value +1
-        Input.Value -= 1  'input.value -1 At the end the numbers are calculated if textcontains char
+        Dim Parsed As Decimal  'parsed is a decimal
+        If Decimal.TryParse(text, Parsed) Then Input.Value = Math.Min(Math.Max(Parsed, Input.Minimum), Input.Maximum)  'input.value is the number in text, clamped
         oNumbers = Convert.ToInt64(Input.Value)  'onumbers = convert.toint64 input.value
         Input.Dispose()  'disposed input
 
