@@ -125,6 +125,7 @@ Public Class FormTests
         Assert.Equal(500 + 70876, New FileInfo(sbsp & "raw").Length)
         Assert.Contains("rawchunkcount=""10""", File.ReadAllText(sbsp & "rawxml"))
         Dim xml = File.ReadAllText(sbsp & ".xml")
+        Assert.Contains("size=""12288""", xml)
         For Each place In {0, 4, &H20, &HAC, &H28}
             Assert.Contains("value=""" & (Block + place) & """", xml)
         Next
