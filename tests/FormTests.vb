@@ -64,7 +64,7 @@ Public Class FormTests
         Threading.Thread.Sleep(1000)
     End Sub
 
-    ' An extracted .sbsp of 10000 bytes with its companions, laid out as Button2_Click reads them.
+    ' An extracted .sbsp of 10000 bytes, no block at &H224, with its companions laid out as Button2_Click reads them.
     Private Function MakeMap() As String
         Dim sbsp = Path.Combine(Folder, "map", "level.sbsp")
         Directory.CreateDirectory(Path.GetDirectoryName(sbsp))
@@ -72,7 +72,6 @@ Public Class FormTests
         For i = 0 To data.Length - 1 Step 7
             data(i) = CByte(i Mod 251)
         Next
-        data(&H224) = 0
         File.WriteAllBytes(sbsp, data)
         File.WriteAllText(sbsp & ".xml", "<sbsp name=""level"" type=""sbsp"" offset=""1000"" size=""10000"" magic=""123"">" & vbCrLf & "</sbsp>" & vbCrLf)
         File.WriteAllBytes(sbsp & "raw", New Byte(499) {})
