@@ -99,8 +99,8 @@ Public Class Form1
 
                 ElseIf Counter = 4 Then  'if counter = 4
                     BWX.BaseStream.Position += 6  'basestream position + 6
-                    ' Byte position of the Size value in sbspxml. It is reused below, shifted by 2
-                    ' because of the two bytes inserted at the file start.
+                    ' Byte position of the Size value in sbspxml. It is reused below, where the new
+                    ' size is written.
                     SizeOffset = BWX.BaseStream.Position
                     For Cache2 As Integer = 0 To 999999  'Cache is high as 999999
                         xchar = BWX.ReadChar()  'xchar is the next char
@@ -436,16 +436,12 @@ Public Class Form1
             For SoPlayaSaidItsly = 0 To 7  'soplayasaiditsly is high as 7
                 WTFBBAMARLOL.Write(GonTheKillTheBerryBerry)  'write gonthekilberryberry
             Next  'next
-            ' Every byte of sbspxml moves 2 further on, so SizeOffset + 2 below still points at
-            ' the Size value.
-            Insert(0, 2, sbspxml)  'insert 0, 2, sbspxml
+            ' When the padded length has more digits than the old Size value (Cstring3), the
+            ' extra bytes are opened at SizeOffset so the quote after the value is kept.
+            Insert(SizeOffset, Convert.ToString(FileLen(sbsp)).Length - Cstring3.Length, sbspxml)  'insert sizeoffset, the extra digits, sbspxml
 
             Dim BWXML4 As New BinaryWriter(New FileStream(sbspxml, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer sbspxml
-            Dim White As Byte = &H20  'white is a byte = &H20
-            BWXML4.BaseStream.Position = 0  'baseststream position is 0
-            BWXML4.Write(White)  'write white
-            BWXML4.Write(White)  'write white
-            BWXML4.BaseStream.Position = SizeOffset + 2  'baseststream position = sizeoffset + 2
+            BWXML4.BaseStream.Position = SizeOffset  'baseststream position = sizeoffset
 
             BRSEssipRAW.Close()  'closed reader
             If File.Exists(Tmp) Then  'If file exists tmp

@@ -64,16 +64,16 @@ Public Class FormTests
         Threading.Thread.Sleep(1000)
     End Sub
 
-    ' An extracted .sbsp of 10000 bytes, no block at &H224, with its companions laid out as Button2_Click reads them.
+    ' An extracted .sbsp of 9000 bytes, no block at &H224, with its companions laid out as Button2_Click reads them.
     Private Function MakeMap() As String
         Dim sbsp = Path.Combine(Folder, "map", "level.sbsp")
         Directory.CreateDirectory(Path.GetDirectoryName(sbsp))
-        Dim data(9999) As Byte
+        Dim data(8999) As Byte
         For i = 0 To data.Length - 1 Step 7
             data(i) = CByte(i Mod 251)
         Next
         File.WriteAllBytes(sbsp, data)
-        File.WriteAllText(sbsp & ".xml", "<sbsp name=""level"" type=""sbsp"" offset=""1000"" size=""10000"" magic=""123"">" & vbCrLf & "</sbsp>" & vbCrLf)
+        File.WriteAllText(sbsp & ".xml", "<sbsp name=""level"" type=""sbsp"" offset=""1000"" size=""9000"" magic=""123"">" & vbCrLf & "</sbsp>" & vbCrLf)
         File.WriteAllBytes(sbsp & "raw", New Byte(499) {})
         File.WriteAllText(sbsp & "rawxml", "<rawdata name=""level"" type=""raw"" version=""1"" rawchunkcount=""9"">" & vbCrLf & "</rawdata>" & vbCrLf)
         Return sbsp
@@ -110,7 +110,7 @@ Public Class FormTests
         Assert.True(program.WaitForExit(30000))
         Assert.NotEqual("", WaitWindow(MainWindow))
 
-        Const Block As Integer = 10000, Magic As Integer = 123, Offset As Integer = 1000
+        Const Block As Integer = 9000, Magic As Integer = 123, Offset As Integer = 1000
         Using reader As New BinaryReader(File.OpenRead(sbsp))
             Assert.Equal(0L, reader.BaseStream.Length Mod 4096)
             reader.BaseStream.Position = &H224
@@ -131,6 +131,17 @@ Public Class FormTests
         Dim programFolder = Path.Combine(Folder, "program")
         Assert.False(File.Exists(Path.Combine(programFolder, "Water Assistant.dll")))
         Assert.False(File.Exists(Path.Combine(programFolder, "tmp.tmp")))
+
+        ' A second run on the same files reads the header as the first did and appends after the padding.
+        Browse(sbsp)
+        Click("^Add water to this \.sbsp file!$")
+        Assert.NotEqual("", WaitWindow(MessageWindow))
+        Using reader As New BinaryReader(File.OpenRead(sbsp))
+            reader.BaseStream.Position = &H228
+            Assert.Equal(CLng(12288 + Magic + Offset), reader.ReadInt64())
+        End Using
+        xml = File.ReadAllText(sbsp & ".xml")
+        Assert.StartsWith("<sbsp name=""level"" type=""sbsp"" offset=""1000"" size=""16384"" magic=""123"">", xml)
     End Sub
 
     <Fact>
