@@ -76,55 +76,65 @@ Public Class Form1
         ' Counts spaces in the start of sbspxml. After the 3rd, 4th and 5th space it skips a fixed
         ' 8, 6 and 7 bytes and reads up to the next double quote (34). This reads Offset, Size and
         ' Magic in that order. The header text before these values must keep its exact layout.
-        Do Until Cache > 99999  'Cache is high as 99999
-            ' If fewer than five spaces exist, ReadChar raises EndOfStreamException at the end of
-            ' the file.
-            xchar = BWX.ReadChar()  'xchar is the next char
-            If xchar = Chr(32) Then  'if xchar is a space
-                Counter += 1  'counter + 1
-                If Counter = 5 Then  'if counter = 5
-                    BWX.BaseStream.Position += 7  'basestream position + 7
+        Try  'try
+            Do Until Cache > 99999  'Cache is high as 99999
+                ' If fewer than five spaces exist, ReadChar raises EndOfStreamException at the end of
+                ' the file.
+                xchar = BWX.ReadChar()  'xchar is the next char
+                If xchar = Chr(32) Then  'if xchar is a space
+                    Counter += 1  'counter + 1
+                    If Counter = 5 Then  'if counter = 5
+                        BWX.BaseStream.Position += 7  'basestream position + 7
 
-                    For Cache1 As Integer = 0 To 9999999  'Cache is high as 9999999
-                        ' ReadChar is only used to collect the character. Stepping back and
-                        ' re-reading with ReadByte moves exactly one byte and tests for the quote,
-                        ' which assumes single-byte ASCII text.
-                        xchar = BWX.ReadChar()  'xchar is the next char
-                        BWX.BaseStream.Position -= 1  'basestream position - 1
-                        byte1 = BWX.ReadByte()  'byte1 is the next byte
-                        If byte1 = 34 Then Exit For  'If byte1 is 34 then exit for
-                        Cstring += xchar  'add char to string
-                    Next Cache1  'next cache1
-                    Exit Do
+                        For Cache1 As Integer = 0 To 9999999  'Cache is high as 9999999
+                            ' ReadChar is only used to collect the character. Stepping back and
+                            ' re-reading with ReadByte moves exactly one byte and tests for the quote,
+                            ' which assumes single-byte ASCII text.
+                            xchar = BWX.ReadChar()  'xchar is the next char
+                            BWX.BaseStream.Position -= 1  'basestream position - 1
+                            byte1 = BWX.ReadByte()  'byte1 is the next byte
+                            If byte1 = 34 Then Exit For  'If byte1 is 34 then exit for
+                            Cstring += xchar  'add char to string
+                        Next Cache1  'next cache1
+                        Exit Do
 
-                ElseIf Counter = 4 Then  'if counter = 4
-                    BWX.BaseStream.Position += 6  'basestream position + 6
-                    ' Byte position of the Size value in sbspxml. It is reused below, where the new
-                    ' size is written.
-                    SizeOffset = BWX.BaseStream.Position
-                    For Cache2 As Integer = 0 To 999999  'Cache is high as 999999
-                        xchar = BWX.ReadChar()  'xchar is the next char
-                        BWX.BaseStream.Position -= 1  'basestream position - 1
-                        byte1 = BWX.ReadByte()  'byte1 is the next byte
-                        If byte1 = 34 Then Exit For  'If byte1 is 34 then exit for
-                        Cstring3 += xchar  'add char to string
-                    Next Cache2  'next cache2
+                    ElseIf Counter = 4 Then  'if counter = 4
+                        BWX.BaseStream.Position += 6  'basestream position + 6
+                        ' Byte position of the Size value in sbspxml. It is reused below, where the new
+                        ' size is written.
+                        SizeOffset = BWX.BaseStream.Position
+                        For Cache2 As Integer = 0 To 999999  'Cache is high as 999999
+                            xchar = BWX.ReadChar()  'xchar is the next char
+                            BWX.BaseStream.Position -= 1  'basestream position - 1
+                            byte1 = BWX.ReadByte()  'byte1 is the next byte
+                            If byte1 = 34 Then Exit For  'If byte1 is 34 then exit for
+                            Cstring3 += xchar  'add char to string
+                        Next Cache2  'next cache2
 
+                    End If
+                    If Counter = 3 Then  'if counter = 3
+                        BWX.BaseStream.Position += 8  'basestream position + 8
+                        For Cache3 As Integer = 0 To 9999999  'Cache is high as 9999999
+                            xchar = BWX.ReadChar()  'xchar is the next char
+                            BWX.BaseStream.Position -= 1  'basestream position - 1
+                            byte1 = BWX.ReadByte()  'byte1 is the next byte
+                            If byte1 = 34 Then Exit For  'If byte1 is 34 then exit for
+                            Cstring2 += xchar  'add char to string
+                        Next Cache3  'next cache3
+
+                    End If
                 End If
-                If Counter = 3 Then  'if counter = 3
-                    BWX.BaseStream.Position += 8  'basestream position + 8
-                    For Cache3 As Integer = 0 To 9999999  'Cache is high as 9999999
-                        xchar = BWX.ReadChar()  'xchar is the next char
-                        BWX.BaseStream.Position -= 1  'basestream position - 1
-                        byte1 = BWX.ReadByte()  'byte1 is the next byte
-                        If byte1 = 34 Then Exit For  'If byte1 is 34 then exit for
-                        Cstring2 += xchar  'add char to string
-                    Next Cache3  'next cache3
-
-                End If
-            End If
-            Cache += 1  'cache + 1
-        Loop  'loop
+                Cache += 1  'cache + 1
+            Loop  'loop
+        Catch ex As EndOfStreamException  'the header ended before its values
+            ' The three readers are closed and the decoded copy removed before the error is
+            ' raised again.
+            BRT.Close()  'closed reader
+            BR.Close()  'closed reader
+            BWX.Close()  'closed reader
+            File.Delete(Assistant)  'kill assistant
+            Throw  'raise it again
+        End Try  'end try
 
         Magic = ConvertTextToInteger(Cstring)  'ConvertTextToInteger(Cstring) is magic number
         Offset = ConvertTextToInteger(Cstring2)  'covertTextToInteger(Cstring2) is offset
