@@ -419,7 +419,7 @@ Public Class Form1
             Dim SEssip As New BinaryWriter(New FileStream(Tmp, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer tmp
             ' Start of the &H5C gap after the two nearer gaps (the SizeWR digits and 8 bytes) were
             ' inserted behind it.
-            Dim WTFBBASLASTSSSSS3 As Integer = (&H5C + Convert.ToString(WaterReflexoffset + &H10).Length + Convert.ToString(SizeWR).Length + &H8)  'wtfbbaslastsssss3 is an integer (&H5C + Convert.ToString(WaterReflexoffset + &H10).Length + Convert.ToString(SizeWR).Length + &H8)
+            Dim BlockOffsetFromEnd As Integer = &H5C + Convert.ToString(WaterReflexoffset + &H10).Length + Convert.ToString(SizeWR).Length + &H8  'blockoffsetfromend is &H5C + Convert.ToString(WaterReflexoffset + &H10).Length + Convert.ToString(SizeWR).Length + &H8
             SEssip.BaseStream.Position = 0  'baseststream position is 0
             SEssip.Write(Convert.ToString(WaterReflexoffset + &H10))  'write convert.tostring(waterreflexivoffset+&H10)
             SEssip.Write(Convert.ToString(SizeWR))  'write convert.tostring(sizewr)
@@ -429,22 +429,22 @@ Public Class Form1
             Dim BRSEssipRAW As New BinaryReader(New FileStream(Tmp, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Reader tmp
             BRSEssipRAW.BaseStream.Position = 1  'baseststream position is 1
 
-            Dim WTFBBAMARLOL As New BinaryWriter(New FileStream(sbsprawxml, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer sbsprawxml
-            WTFBBAMARLOL.BaseStream.Position = WTFBBAMARLOL.BaseStream.Length - WTFBBASLASTSSSSS3  ' baseststream position is basestream length - wtfbbaslastssssss3 
-            WTFBBAMARLOL.Write(BRSEssipRAW.ReadBytes(Convert.ToString(WaterReflexoffset + &H10).Length))  'write brssseipRaw.readbytes(convert.tostring(waterreflexiveoffset + &H10).length)
+            Dim BWRAWXML3 As New BinaryWriter(New FileStream(sbsprawxml, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer sbsprawxml
+            BWRAWXML3.BaseStream.Position = BWRAWXML3.BaseStream.Length - BlockOffsetFromEnd  ' baseststream position is basestream length - blockoffsetfromend
+            BWRAWXML3.Write(BRSEssipRAW.ReadBytes(Convert.ToString(WaterReflexoffset + &H10).Length))  'write brssseipRaw.readbytes(convert.tostring(waterreflexiveoffset + &H10).length)
             ' Start of the &H39 gap. Only the 8-byte gap lies after it.
-            Dim WTFBBASLASTSSSS2 As Integer = (&H39 + Convert.ToString(SizeWR).Length + &H8)  'wtfbbaslastssss2 is an integer (&H39 + Convert.ToString(sizewr).length + &H8)
-            WTFBBAMARLOL.BaseStream.Position = WTFBBAMARLOL.BaseStream.Length - WTFBBASLASTSSSS2 'baseststream potion is basestream length - wtfbbaslastssss2
+            Dim RawOffsetFromEnd As Integer = &H39 + Convert.ToString(SizeWR).Length + &H8  'rawoffsetfromend is &H39 + Convert.ToString(sizewr).length + &H8
+            BWRAWXML3.BaseStream.Position = BWRAWXML3.BaseStream.Length - RawOffsetFromEnd 'baseststream potion is basestream length - rawoffsetfromend
             BRSEssipRAW.BaseStream.Position += 1
-            WTFBBAMARLOL.Write(BRSEssipRAW.ReadBytes(Convert.ToString(SizeWR).Length))  ' write brssseipRaw.readbytes(convert.tostring(sizewr).length)
-            Dim WTFBBASLASTSSSS As Integer = (&H2F)  'wtfbbaslastssss is an integer (&H2F)
+            BWRAWXML3.Write(BRSEssipRAW.ReadBytes(Convert.ToString(SizeWR).Length))  ' write brssseipRaw.readbytes(convert.tostring(sizewr).length)
+            Dim NinesFromEnd As Integer = &H2F  'ninesfromend is &H2F
             BRSEssipRAW.BaseStream.Position += 1
             ' &H2F = &H27 + 8, the start of the 8-byte gap. &H39 is the ASCII code of "9", so the
             ' loop writes the text 99999999.
-            WTFBBAMARLOL.BaseStream.Position = WTFBBAMARLOL.BaseStream.Length - WTFBBASLASTSSSS 'baseststream position is basestream length - wtfbbaslastssss
-            Dim GonTheKillTheBerryBerry As Byte = &H39  'gontthekillberryberry is a byte = &H39
-            For SoPlayaSaidItsly = 0 To 7  'soplayasaiditsly is high as 7
-                WTFBBAMARLOL.Write(GonTheKillTheBerryBerry)  'write gonthekilberryberry
+            BWRAWXML3.BaseStream.Position = BWRAWXML3.BaseStream.Length - NinesFromEnd 'baseststream position is basestream length - ninesfromend
+            Dim Nine As Byte = &H39  'nine is a byte = &H39
+            For Digit = 0 To 7  'digit is high as 7
+                BWRAWXML3.Write(Nine)  'write nine
             Next  'next
             ' When the padded length has more digits than the old Size value (Cstring3), the
             ' extra bytes are opened at SizeOffset so the quote after the value is kept.
@@ -473,7 +473,7 @@ Public Class Form1
                 File.Delete(Tmp)  'kill tmp
             End If  'end if
 
-            WTFBBAMARLOL.Close()  'closed writer
+            BWRAWXML3.Close()  'closed writer
             ' BRT must be closed before the delete below. The stream was opened without
             ' FileShare.Delete, so File.Delete raises an IOException while it is open.
             BRT.Close()  'closed reader
