@@ -376,15 +376,15 @@ Public Class Form1
             Dim Arbitrator As Integer = ConvertTextToInteger(TalLast)  'arbitrator = converttextinteger(tallast)
             Dim datastart2 As Integer = DataStart  'datastart2 is datastart
 
-            Dim lol As New BinaryWriter(New FileStream(Tmp, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer Tmp
-            lol.BaseStream.Position = 0  'baseststream position is 0
+            Dim BWTMPCOUNT As New BinaryWriter(New FileStream(Tmp, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer Tmp
+            BWTMPCOUNT.BaseStream.Position = 0  'baseststream position is 0
             ' Written through the temp file to get the digits without the length prefix, which
             ' position 1 then skips.
-            lol.Write(Convert.ToString(Arbitrator + 1))  'write convert.tostring(arbitrator+1)
+            BWTMPCOUNT.Write(Convert.ToString(Arbitrator + 1))  'write convert.tostring(arbitrator+1)
 
-            lol.Close()  'closed writer
-            Dim Min66 As New BinaryReader(New FileStream(Tmp, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Reader Tmp
-            Min66.BaseStream.Position = 1  'baseststream position is 1
+            BWTMPCOUNT.Close()  'closed writer
+            Dim BRTMPCOUNT As New BinaryReader(New FileStream(Tmp, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Reader Tmp
+            BRTMPCOUNT.BaseStream.Position = 1  'baseststream position is 1
 
             ' When the new number has more digits, a byte is inserted first so the following quote
             ' is not overwritten. Example: 99 becoming 100 inserts 1 byte.
@@ -395,8 +395,8 @@ Public Class Form1
             Dim WTYX As New BinaryWriter(New FileStream(sbsprawxml, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer sbsprawxml
             WTYX.BaseStream.Position = datastart2  'baseststream position is dataStart2
             ' The temp file length minus its one-byte prefix is the digit count of the new value.
-            WTYX.Write(Min66.ReadBytes(FileLen(Tmp) - 1))  'write readbytes(filelen(tmp)-1)
-            Min66.Close()  'closed reader
+            WTYX.Write(BRTMPCOUNT.ReadBytes(FileLen(Tmp) - 1))  'write readbytes(filelen(tmp)-1)
+            BRTMPCOUNT.Close()  'closed reader
             If File.Exists(Tmp) Then  'If file exists tmp
                 File.Delete(Tmp)  'kill tmp
             End If  'end if
@@ -416,29 +416,29 @@ Public Class Form1
             Insert(FileLen(sbsprawxml) - &H39, Convert.ToString(SizeWR).Length, sbsprawxml)  'insert filelen(sbsprawxml-&H39, convert.tostring(sizewr).length), sbsprawxml
             Insert(FileLen(sbsprawxml) - &H27, &H8, sbsprawxml)  'insert filelen(sbsprawxml)-&H27, &H8, sbsprawxml
 
-            Dim SEssip As New BinaryWriter(New FileStream(Tmp, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer tmp
+            Dim BWTMPRAW As New BinaryWriter(New FileStream(Tmp, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer tmp
             ' Start of the &H5C gap after the two nearer gaps (the SizeWR digits and 8 bytes) were
             ' inserted behind it.
             Dim BlockOffsetFromEnd As Integer = &H5C + Convert.ToString(WaterReflexoffset + &H10).Length + Convert.ToString(SizeWR).Length + &H8  'blockoffsetfromend is &H5C + Convert.ToString(WaterReflexoffset + &H10).Length + Convert.ToString(SizeWR).Length + &H8
-            SEssip.BaseStream.Position = 0  'baseststream position is 0
-            SEssip.Write(Convert.ToString(WaterReflexoffset + &H10))  'write convert.tostring(waterreflexivoffset+&H10)
-            SEssip.Write(Convert.ToString(SizeWR))  'write convert.tostring(sizewr)
+            BWTMPRAW.BaseStream.Position = 0  'baseststream position is 0
+            BWTMPRAW.Write(Convert.ToString(WaterReflexoffset + &H10))  'write convert.tostring(waterreflexivoffset+&H10)
+            BWTMPRAW.Write(Convert.ToString(SizeWR))  'write convert.tostring(sizewr)
 
-            SEssip.Write("99999999")  'write 99999999
-            SEssip.Close()  'closed writer
-            Dim BRSEssipRAW As New BinaryReader(New FileStream(Tmp, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Reader tmp
-            BRSEssipRAW.BaseStream.Position = 1  'baseststream position is 1
+            BWTMPRAW.Write("99999999")  'write 99999999
+            BWTMPRAW.Close()  'closed writer
+            Dim BRTMPRAW As New BinaryReader(New FileStream(Tmp, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Reader tmp
+            BRTMPRAW.BaseStream.Position = 1  'baseststream position is 1
 
             Dim BWRAWXML3 As New BinaryWriter(New FileStream(sbsprawxml, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer sbsprawxml
             BWRAWXML3.BaseStream.Position = BWRAWXML3.BaseStream.Length - BlockOffsetFromEnd  ' baseststream position is basestream length - blockoffsetfromend
-            BWRAWXML3.Write(BRSEssipRAW.ReadBytes(Convert.ToString(WaterReflexoffset + &H10).Length))  'write brssseipRaw.readbytes(convert.tostring(waterreflexiveoffset + &H10).length)
+            BWRAWXML3.Write(BRTMPRAW.ReadBytes(Convert.ToString(WaterReflexoffset + &H10).Length))  'write brtmpraw.readbytes(convert.tostring(waterreflexiveoffset + &H10).length)
             ' Start of the &H39 gap. Only the 8-byte gap lies after it.
             Dim RawOffsetFromEnd As Integer = &H39 + Convert.ToString(SizeWR).Length + &H8  'rawoffsetfromend is &H39 + Convert.ToString(sizewr).length + &H8
             BWRAWXML3.BaseStream.Position = BWRAWXML3.BaseStream.Length - RawOffsetFromEnd 'baseststream potion is basestream length - rawoffsetfromend
-            BRSEssipRAW.BaseStream.Position += 1
-            BWRAWXML3.Write(BRSEssipRAW.ReadBytes(Convert.ToString(SizeWR).Length))  ' write brssseipRaw.readbytes(convert.tostring(sizewr).length)
+            BRTMPRAW.BaseStream.Position += 1
+            BWRAWXML3.Write(BRTMPRAW.ReadBytes(Convert.ToString(SizeWR).Length))  ' write brtmpraw.readbytes(convert.tostring(sizewr).length)
             Dim NinesFromEnd As Integer = &H2F  'ninesfromend is &H2F
-            BRSEssipRAW.BaseStream.Position += 1
+            BRTMPRAW.BaseStream.Position += 1
             ' &H2F = &H27 + 8, the start of the 8-byte gap. &H39 is the ASCII code of "9", so the
             ' loop writes the text 99999999.
             BWRAWXML3.BaseStream.Position = BWRAWXML3.BaseStream.Length - NinesFromEnd 'baseststream position is basestream length - ninesfromend
@@ -453,7 +453,7 @@ Public Class Form1
             Dim BWXML4 As New BinaryWriter(New FileStream(sbspxml, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer sbspxml
             BWXML4.BaseStream.Position = SizeOffset  'baseststream position = sizeoffset
 
-            BRSEssipRAW.Close()  'closed reader
+            BRTMPRAW.Close()  'closed reader
             If File.Exists(Tmp) Then  'If file exists tmp
                 File.Delete(Tmp)  'kill tmp
             End If  'end if
