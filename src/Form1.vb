@@ -220,11 +220,11 @@ Public Class Form1
             ' Long, so 8 bytes are written there.
             BW.BaseStream.Position -= &HB8  'basestream position - B8
             BW.Write(Readb)  'write readb
-            Dim Sin As Single = NumericUpDown1.Value  'sin = numericupdown1.value
+            Dim FloodLevel As Single = NumericUpDown1.Value  'floodlevel = numericupdown1.value
             ' The flood level is written as a 4-byte Single at block start + &H84. The Decimal
             ' from the control is narrowed to Single.
             BW.BaseStream.Position = WaterReflexoffset + &H84  'basestream position = position + &H84
-            BW.Write(Sin)  'write sin
+            BW.Write(FloodLevel)  'write floodlevel
             ' Sets the Int32 count at &H224 to 1. The 8-byte Long that follows, at &H228, points
             ' at the block start. Example: block at &H1000 gives &H1000 + Magic + Offset.
             BW.BaseStream.Position = &H224  'basestream position = &H224
@@ -232,9 +232,9 @@ Public Class Form1
             BW.Write(WRone)  'write wrone
             ' This local Size shadows the field, starts at 0, and is only used for padding.
             Dim Size As Integer  'size is an integer
-            Dim Scale As Long = WaterReflexoffset + Magic  'scale = reflexiveoffset + magic
-            Scale += Offset  'scale + offset           
-            BW.Write(Scale)  'write scale
+            Dim BlockPointer As Long = WaterReflexoffset + Magic  'blockpointer = reflexiveoffset + magic
+            BlockPointer += Offset  'blockpointer + offset
+            BW.Write(BlockPointer)  'write blockpointer
             BW.Close()  'closed writer
             Dim SizeDifference As Integer = FileLen(sbsp) 'integer for size
             Dim SD As Integer = 4096  'the integer SD is 4096
@@ -242,7 +242,7 @@ Public Class Form1
             ' Size steps through 4096, 8192, … until it is strictly above the file length. A
             ' length of 10000 is padded by 2288 up to 12288. A length of exactly 8192 gets a full
             ' extra 4096.
-            For DaZ = 0 To 99999  'daz is high as 99999
+            For Tries = 0 To 99999  'tries is high as 99999
                 If Size > FileLen(sbsp) Then  'if size is bigger than filelen(sbsp)
                     SizeDifference = Size - FileLen(sbsp)  'size difference = size - filelen(sbsp)
                     Exit For  'exit for
@@ -348,7 +348,7 @@ Public Class Form1
             Dim BRRAWXML As New BinaryReader(New FileStream(sbsprawxml, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Reader sbsprawxml
             BRRAWXML.BaseStream.Position = 0  'baseststream position is 0
             Dim CacherawXML As Integer = 0  'cacherxml = 0
-            Dim TalLast As String = ""  'tallast is a string empty
+            Dim ChunkCountText As String = ""  'chunkcounttext is a string empty
             Dim XChar2 As Char  'xchar2 is a char
             Dim DataStart As Integer  'datastart is an integer
             ' The value after the 4th space of sbsprawxml, 15 bytes on, is read up to a quote. It
@@ -365,7 +365,7 @@ Public Class Form1
                             BRRAWXML.BaseStream.Position -= 1  'basestream position -= 1
                             byte1 = BRRAWXML.ReadByte()  'byte1 is the next byte
                             If byte1 = 34 Then Exit For  'if the next byte is 34, exit for
-                            TalLast += XChar2  'tallast + xchar2
+                            ChunkCountText += XChar2  'chunkcounttext + xchar2
                         Next  'next
                         Exit For  'exit for
                     End If  'end if
@@ -373,14 +373,13 @@ Public Class Form1
             Next Cache9  'next
 
             BRRAWXML.Close()  'closed reader
-            Dim Arbitrator As Integer = ConvertTextToInteger(TalLast)  'arbitrator = converttextinteger(tallast)
-            Dim datastart2 As Integer = DataStart  'datastart2 is datastart
+            Dim ChunkCount As Integer = ConvertTextToInteger(ChunkCountText)  'chunkcount = converttextinteger(chunkcounttext)
 
             Dim BWTMPCOUNT As New BinaryWriter(New FileStream(Tmp, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer Tmp
             BWTMPCOUNT.BaseStream.Position = 0  'baseststream position is 0
             ' Written through the temp file to get the digits without the length prefix, which
             ' position 1 then skips.
-            BWTMPCOUNT.Write(Convert.ToString(Arbitrator + 1))  'write convert.tostring(arbitrator+1)
+            BWTMPCOUNT.Write(Convert.ToString(ChunkCount + 1))  'write convert.tostring(chunkcount+1)
 
             BWTMPCOUNT.Close()  'closed writer
             Dim BRTMPCOUNT As New BinaryReader(New FileStream(Tmp, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Reader Tmp
@@ -388,12 +387,12 @@ Public Class Form1
 
             ' When the new number has more digits, a byte is inserted first so the following quote
             ' is not overwritten. Example: 99 becoming 100 inserts 1 byte.
-            If Convert.ToString(Arbitrator + 1).Length > Convert.ToString(Arbitrator).Length Then  'if convert.tostring(arbitrator+1).length is bigger than convert.tostring(arbitrator).length
-                Insert(datastart2, Convert.ToString(Arbitrator + 1).Length - Convert.ToString(Arbitrator).Length, sbsprawxml)  'insert dataStart2, convert.tostring(arbitrator+1).length - convert.tostring(arbitrator).length, sbsprawxml
+            If Convert.ToString(ChunkCount + 1).Length > Convert.ToString(ChunkCount).Length Then  'if convert.tostring(chunkcount+1).length is bigger than convert.tostring(chunkcount).length
+                Insert(DataStart, Convert.ToString(ChunkCount + 1).Length - Convert.ToString(ChunkCount).Length, sbsprawxml)  'insert dataStart, convert.tostring(chunkcount+1).length - convert.tostring(chunkcount).length, sbsprawxml
             End If  'end if
 
             Dim WTYX As New BinaryWriter(New FileStream(sbsprawxml, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer sbsprawxml
-            WTYX.BaseStream.Position = datastart2  'baseststream position is dataStart2
+            WTYX.BaseStream.Position = DataStart  'baseststream position is dataStart
             ' The temp file length minus its one-byte prefix is the digit count of the new value.
             WTYX.Write(BRTMPCOUNT.ReadBytes(FileLen(Tmp) - 1))  'write readbytes(filelen(tmp)-1)
             BRTMPCOUNT.Close()  'closed reader
