@@ -391,16 +391,16 @@ Public Class Form1
                 Insert(DataStart, Convert.ToString(ChunkCount + 1).Length - Convert.ToString(ChunkCount).Length, sbsprawxml)  'insert dataStart, convert.tostring(chunkcount+1).length - convert.tostring(chunkcount).length, sbsprawxml
             End If  'end if
 
-            Dim WTYX As New BinaryWriter(New FileStream(sbsprawxml, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer sbsprawxml
-            WTYX.BaseStream.Position = DataStart  'baseststream position is dataStart
+            Dim BWRAWXML As New BinaryWriter(New FileStream(sbsprawxml, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))  'Writer sbsprawxml
+            BWRAWXML.BaseStream.Position = DataStart  'baseststream position is dataStart
             ' The temp file length minus its one-byte prefix is the digit count of the new value.
-            WTYX.Write(BRTMPCOUNT.ReadBytes(FileLen(Tmp) - 1))  'write readbytes(filelen(tmp)-1)
+            BWRAWXML.Write(BRTMPCOUNT.ReadBytes(FileLen(Tmp) - 1))  'write readbytes(filelen(tmp)-1)
             BRTMPCOUNT.Close()  'closed reader
             If File.Exists(Tmp) Then  'If file exists tmp
                 File.Delete(Tmp)  'kill tmp
             End If  'end if
 
-            WTYX.Close()  'closed writer
+            BWRAWXML.Close()  'closed writer
             ' Opens &H84 bytes just before the last &HC bytes. &H84 + &HC = &H90 is why the write
             ' below starts at FileLen - &H90.
             Insert(FileLen(sbsprawxml) - &HC, &H84, sbsprawxml)  'insert filelen(sbsprawxml)-&HC, &H84, sbsprawxml
